@@ -63,7 +63,7 @@ L0:
 			SQLQuotes(NZStr(Data.ReceiptNo, ""), DBType.DBStringN) & ", " & SQLQuotes(NZStr(Data.Purpose, ""), DBType.DBStringN) & ", " & NZDbl(Data.Amount, 0) & ", " & SQLQuotes(sRecParentID, DBType.DBStringN) & ", " & GetCurrentLoginID & ", @RetMsg OUTPUT, @InvRecID OUTPUT; SELECT @RetMsg AS RetMsg, @InvRecID AS InvRecID; "
 		ExecSQLDR(strSQL, DT2)
 
-		If String.IsNullOrEmpty(NZStr(DT2(0)("RetMsg"), "")) Then
+		If String.IsNullOrEmpty(NZStr(DT2.Rows(0)("RetMsg"), "")) Then
 			'Move files from TEMP folder to FILES folder for the current UserID and current year-month
 			Dim sTempFileDir As String = ExecSQLScalar("SELECT Description FROM tblHRLookup WHERE LookupCat = 'ClaimsSettings' AND LookupKey = 'TempFileDir';")
 			Dim sFileDir As String = ExecSQLScalar("SELECT Description FROM tblHRLookup WHERE LookupCat = 'ClaimsSettings' AND LookupKey = 'FileDir';")
