@@ -74,7 +74,7 @@ L0:
 			End If
 			For Each sFolder In sFiles
 				If Not String.IsNullOrEmpty(sFolder) AndAlso IsPlainName(sFolder) Then
-					Dim sTempPath As String = Path.Combine(sTempFileDir, Now.Year, Now.ToString("MMM"), GetCurrentLoginID, sFolder)
+					Dim sTempPath As String = Path.Combine(sTempFileDir, sFolder)
 					Dim sFilePaths() As String = Directory.GetFiles(sTempPath)
 					For Each sFilePath In sFilePaths
 						Dim FName As New System.IO.FileInfo(sFilePath)
@@ -108,11 +108,12 @@ L0:
 		DT.Columns.Add("FileName")
 		Dim sFileDir As String = ExecSQLScalar("SELECT Description FROM tblHRLookup WHERE LookupCat = 'ClaimsSettings' AND LookupKey = 'FileDir';")
 		Dim FileName As String = String.Empty
-		Dim FilePath() As String = Directory.GetFiles(Path.Combine(sFileDir, Now.Year, Now.ToString("MMM"), GetCurrentLoginID, NZStr(DT2.Rows(0)("InvRecID"), "")))
+		Dim FilePath() As String = Directory.GetFiles(Path.Combine(sFileDir, Now.Year, Now.ToString("MMM"), GetCurrentLoginID, NZStr(DT.Rows(0)("InvRecID"), "")))
 		For Each sFile In FilePath
 			Dim Fileinfo As New System.IO.FileInfo(sFile)
 			FileName = FileName & Fileinfo.Name & "•"
 		Next
+		DT.Rows(0)("FileName") = FileName
 
 		Dim sDynJSON As Object = New System.Dynamic.ExpandoObject
 		sDynJSON.Tbl = New JSONRetTbl(DT, False)

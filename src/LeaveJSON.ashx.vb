@@ -49,6 +49,11 @@ Public Class LeaveJSON : Implements System.Web.IHttpHandler, IReadOnlySessionSta
                 InsUpdLeaveCategory(Data, strData)
 
             Case "GetLeaveCategory"
+                strSQL = "SELECT * FROM tblHRLVCat;"
+                ExecSQLDR(strSQL, NoLists, 240, False, "")
+                Dim objResult As Object = New ExpandoObject()
+                objResult.Tbl = New JSONRetTbl(NoLists, False, False)
+                SendJSON_Dynamic(ResultCodes.Success, "", objResult, False, True)
 
             Case "InsUpdLeaveInfo"
                 InsUpdLeaveInfo(Data)

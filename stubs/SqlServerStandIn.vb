@@ -395,8 +395,7 @@ Namespace SqlServerStandIn
             Dim columns() As String = {"PVID", "EventGID", "PVType", "PayTo", "ProjectID", "HasAttachment", "MainRemarks", "MasterPVID", "Approve1", "Approve2", "PVItems", "LoginID"}
             Dim voucher As DataRow
             If CStr(If(a(0), "")) = "" Then
-                voucher = Db.Tables("tblHRPVMain").Rows.Add()
-                voucher("PVID") = NextID("tblHRPVMain", "PVID")
+                voucher = Db.Tables("tblHRPVMain").Rows.Add(NextID("tblHRPVMain", "PVID"))
             Else
                 voucher = Rows("tblHRPVMain").FirstOrDefault(Function(r) Same(r("PVID"), a(0)))
                 If voucher Is Nothing Then Return Answer("Success", 0, "RetMsg", "There is no such payment voucher.", "PVID", a(0))
