@@ -224,14 +224,14 @@ Public Class HRImage
 
         'Retrieve full path
         If String.IsNullOrEmpty(CurenttID) Then
-            PersonDir = sFileDir & "\" & GetCurrentPersonID
-            FileDir = PersonDir & "\Temp"
-            Filepath = FileDir & "\" & strFilename
+            PersonDir = sFileDir & IO.Path.DirectorySeparatorChar & GetCurrentPersonID
+            FileDir = PersonDir & IO.Path.DirectorySeparatorChar & "Temp"
+            Filepath = FileDir & IO.Path.DirectorySeparatorChar & strFilename
         Else
             PersonID = ExecSQLScalar("SELECT PersonID FROM tblHRLVTran WHERE TranID = " & SQLQuotes(CurenttID, DBType.DBStringN), 240, False, "")
-            PersonDir = sFileDir & "\" & PersonID
-            FileDir = PersonDir & "\TID_" & CurenttID
-            Filepath = FileDir & "\" & strFilename
+            PersonDir = sFileDir & IO.Path.DirectorySeparatorChar & PersonID
+            FileDir = PersonDir & IO.Path.DirectorySeparatorChar & "TID_" & CurenttID
+            Filepath = FileDir & IO.Path.DirectorySeparatorChar & strFilename
         End If
 
 

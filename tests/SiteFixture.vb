@@ -4,13 +4,13 @@ Public Class SiteFixture
 
     Public ReadOnly WorkDir As String = Path.Combine(Path.GetTempPath(), "hr-tests-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly BaseUrl As String
+    Public ReadOnly Root As String = AppDomain.CurrentDomain.BaseDirectory
     Private ReadOnly Server As Process
     Private ReadOnly Client As New HttpClient With {.Timeout = TimeSpan.FromSeconds(60)}
 
     Public Sub New()
-        Dim root As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until File.Exists(Path.Combine(root, "start.sh"))
-            root = Path.GetDirectoryName(root.TrimEnd("/"c))
+        Do Until File.Exists(Path.Combine(Root, "start.sh"))
+            Root = Path.GetDirectoryName(Root.TrimEnd("/"c))
         Loop
         Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         listener.Start()
@@ -18,7 +18,7 @@ Public Class SiteFixture
         listener.Stop()
         BaseUrl = "http://127.0.0.1:" & port & "/HR/"
         Directory.CreateDirectory(WorkDir)
-        Dim start As New ProcessStartInfo("bash", "-c ""exec '" & Path.Combine(root, "start.sh") & "' > start.log 2>&1""") With {.UseShellExecute = False, .WorkingDirectory = WorkDir}
+        Dim start As New ProcessStartInfo("bash", "-c ""exec '" & Path.Combine(Root, "start.sh") & "' > start.log 2>&1""") With {.UseShellExecute = False, .WorkingDirectory = WorkDir}
         start.EnvironmentVariables("PORT") = port.ToString()
         Server = Process.Start(start)
         Dim deadline As Date = Now.AddSeconds(180)
