@@ -50,42 +50,38 @@ Module modData
 
     ' Fills dt with the first result set of the statement.
     Public Sub ExecSQLDR(ByVal strSQL As String, ByRef dt As DataTable, Optional ByVal Timeout As Integer = 240, Optional ByVal Flag As Boolean = False, Optional ByVal Tag As String = "")
-        Using cmd As DbCommand = OpenCommand(strSQL, Timeout)
-            Using reader As DbDataReader = cmd.ExecuteReader()
-                dt = New DataTable
-                dt.Load(reader)
-            End Using
-            cmd.Connection.Close()
-        End Using
+        dt = WithCommand(strSQL, Timeout, Function(cmd)
+                                              Dim result As New DataTable
+                                              Using reader As DbDataReader = cmd.ExecuteReader()
+                                                  result.Load(reader)
+                                              End Using
+                                              Return result
+                                          End Function)
     End Sub
 
     ' The first value of the first result set, or Nothing.
     Public Function ExecSQLScalar(ByVal strSQL As String, Optional ByVal Timeout As Integer = 240, Optional ByVal Flag As Boolean = False, Optional ByVal Tag As String = "") As Object
-        Using cmd As DbCommand = OpenCommand(strSQL, Timeout)
-            Dim value As Object = cmd.ExecuteScalar()
-            cmd.Connection.Close()
-            Return If(IsDBNull(value), Nothing, value)
-        End Using
+        Dim value As Object = WithCommand(strSQL, Timeout, Function(cmd) cmd.ExecuteScalar())
+        Return If(IsDBNull(value), Nothing, value)
     End Function
 
     ' The number of rows affected.
     Public Function ExecSQLNonQuery(ByVal strSQL As String, Optional ByVal Timeout As Integer = 240, Optional ByVal Flag As Boolean = False, Optional ByVal Tag As String = "") As Integer
-        Using cmd As DbCommand = OpenCommand(strSQL, Timeout)
-            Dim rows As Integer = cmd.ExecuteNonQuery()
-            cmd.Connection.Close()
-            Return rows
-        End Using
+        Return WithCommand(strSQL, Timeout, Function(cmd) cmd.ExecuteNonQuery())
     End Function
 
-    Private Function OpenCommand(ByVal strSQL As String, ByVal Timeout As Integer) As DbCommand
+    ' Runs the statement on a connection of its own, closed afterwards whatever happens.
+    Private Function WithCommand(Of T)(ByVal strSQL As String, ByVal Timeout As Integer, ByVal run As Func(Of DbCommand, T)) As T
         Dim cs As ConnectionStringSettings = ConfigurationManager.ConnectionStrings("HR")
-        Dim conn As DbConnection = DbProviderFactories.GetFactory(cs.ProviderName).CreateConnection()
-        conn.ConnectionString = cs.ConnectionString
-        conn.Open()
-        Dim cmd As DbCommand = conn.CreateCommand()
-        cmd.CommandText = strSQL
-        cmd.CommandTimeout = Timeout
-        Return cmd
+        Using conn As DbConnection = DbProviderFactories.GetFactory(cs.ProviderName).CreateConnection()
+            conn.ConnectionString = cs.ConnectionString
+            conn.Open()
+            Using cmd As DbCommand = conn.CreateCommand()
+                cmd.CommandText = strSQL
+                cmd.CommandTimeout = Timeout
+                Return run(cmd)
+            End Using
+        End Using
     End Function
 
 End Module

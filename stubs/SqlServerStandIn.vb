@@ -132,7 +132,7 @@ Namespace SqlServerStandIn
 
         Public Function PersonOfLogin(ByVal loginID As Integer) As Integer
             SyncLock Db
-                Dim person As DataRow = Rows("People").FirstOrDefault(Function(r) CInt(r("LoginID")) = loginID)
+                Dim person As DataRow = Find("People", "LoginID", loginID)
                 Return If(person Is Nothing, 0, CInt(person("PersonID")))
             End SyncLock
         End Function
@@ -188,7 +188,7 @@ Namespace SqlServerStandIn
         Private Function PreCheck(ByVal s As String) As SqlResult
             Dim a As List(Of Object) = ExecArgs(s, "spHRLV_PreCheck") ' CatID, @PersonID, TranID, NoOfDays, StartDate, EndDate, Dates
             Dim msg As String = Nothing
-            If Not Rows("tblHRLVCat").Any(Function(r) Same(r("CatID"), a(0))) Then
+            If Find("tblHRLVCat", "CatID", a(0)) Is Nothing Then
                 msg = "Unknown leave category."
             ElseIf Num(a(3)) <= 0 Then
                 msg = "The number of days must be above 0."
@@ -211,13 +211,13 @@ Namespace SqlServerStandIn
 
         Private Function PostCheck(ByVal s As String) As SqlResult
             Dim tranID As Object = ExecArgs(s, "spHRLV_PostCheck")(0)
-            If Rows("tblHRLVTran").Any(Function(r) Same(r("TranID"), tranID)) Then Return Answer("Success", 1, "RetMsg", "")
+            If Find("tblHRLVTran", "TranID", tranID) IsNot Nothing Then Return Answer("Success", 1, "RetMsg", "")
             Return Answer("Success", 0, "RetMsg", "There is no such leave transaction.")
         End Function
 
         Private Function CancelLeave(ByVal s As String) As SqlResult
             Dim a As List(Of Object) = ExecArgs(s, "spHRLV_CancelLeave") ' TranID, LoginID, Reason
-            Dim tran As DataRow = Rows("tblHRLVTran").FirstOrDefault(Function(r) Same(r("TranID"), a(0)))
+            Dim tran As DataRow = Find("tblHRLVTran", "TranID", a(0))
             If tran Is Nothing Then
                 Dim fail As SqlResult = Answer("Success", 0, "RetMsg", "There is no such leave transaction.")
                 fail.RowsAffected = 0
@@ -235,7 +235,7 @@ Namespace SqlServerStandIn
             Dim a As List(Of Object) = ExecArgs(s, "spHRLV_CreditDebitLeave")
             Dim done As New List(Of String), failed As New List(Of String)
             For Each id As Match In Regex.Matches(If(CStr(a(3)), ""), "\d+")
-                Dim person As DataRow = Rows("People").FirstOrDefault(Function(r) CInt(r("PersonID")) = CInt(id.Value))
+                Dim person As DataRow = Find("People", "PersonID", id.Value)
                 If person Is Nothing Then
                     failed.Add("Unknown employee " & id.Value)
                     Continue For
@@ -268,8 +268,8 @@ Namespace SqlServerStandIn
             For Each t As DataRow In Rows("tblHRLVTran").Where(Function(r) Same(r("AppType"), "AP") AndAlso Same(r("Status"), 1) AndAlso Not Same(r("CaseStatus"), "EndFail")).OrderBy(Function(r) CInt(r("PersonID"))).ThenBy(Function(r) CDate(r("StartDate")))
                 Dim startDate As Date = CDate(t("StartDate")), endDate As Date = CDate(t("EndDate"))
                 If Not (startDate.Month = month OrElse endDate.Month = month) OrElse Not (startDate.Year = year OrElse endDate.Year = year) Then Continue For
-                Dim category As DataRow = Rows("tblHRLVCat").FirstOrDefault(Function(r) Same(r("CatID"), t("CatID")))
-                Dim person As DataRow = Rows("People").FirstOrDefault(Function(r) Same(r("PersonID"), t("PersonID")))
+                Dim category As DataRow = Find("tblHRLVCat", "CatID", t("CatID"))
+                Dim person As DataRow = Find("People", "PersonID", t("PersonID"))
                 If category Is Nothing OrElse person Is Nothing Then Continue For
                 For Each lookup As DataRow In Rows("tblHRLookup").Where(Function(r) Same(r("Description"), category("Name")))
                     table.Rows.Add(person("DisplayName"), t("PersonID"), t("RawJSON"), t("CaseStatus"), lookup("LookupKey"), category("Name"))
@@ -295,14 +295,14 @@ Namespace SqlServerStandIn
             table.Columns.Add("DisplayName")
             For Each t As DataRow In trans
                 Dim row As DataRow = table.Rows.Add(t.ItemArray)
-                row("Name") = Rows("tblHRLVCat").Where(Function(r) Same(r("CatID"), t("CatID"))).Select(Function(r) r("Name")).FirstOrDefault()
-                row("DisplayName") = Rows("People").Where(Function(r) Same(r("PersonID"), t("PersonID"))).Select(Function(r) r("DisplayName")).FirstOrDefault()
+                row("Name") = Find("tblHRLVCat", "CatID", t("CatID"))?("Name")
+                row("DisplayName") = Find("People", "PersonID", t("PersonID"))?("DisplayName")
             Next
             Return Result(table)
         End Function
 
         Private Function Employees(ByVal s As String) As SqlResult
-            Dim caller As DataRow = Rows("People").FirstOrDefault(Function(r) CInt(r("PersonID")) = PersonOf(s))
+            Dim caller As DataRow = Find("People", "PersonID", PersonOf(s))
             Dim found As IEnumerable(Of DataRow) = Rows("People")
             If s.Contains("ConsolidatedBitMask") Then found = found.Where(Function(r) caller IsNot Nothing AndAlso Same(r("GroupID"), caller("GroupID")))
             If s.Contains("WHERE S.DateLeave IS NULL") Then found = found.Where(Function(r) r.IsNull("DateLeave"))
@@ -314,7 +314,7 @@ Namespace SqlServerStandIn
 
         Private Function UpdateCategory(ByVal s As String) As SqlResult
             Dim m As Match = Regex.Match(s, "UPDATE tblHRLVCat SET (.*) WHERE CatID = (\d+);")
-            Dim category As DataRow = Rows("tblHRLVCat").FirstOrDefault(Function(r) CInt(r("CatID")) = CInt(m.Groups(2).Value))
+            Dim category As DataRow = Find("tblHRLVCat", "CatID", m.Groups(2).Value)
             If category Is Nothing Then Return Answer("Success", 0, "FailMsg", BatchMessage(s, "0", "FailMsg"), "SuccessMsg", "")
             Dim vars As Dictionary(Of String, Object) = Variables(s)
             For Each assignment As String In SplitTop(m.Groups(1).Value)
@@ -397,7 +397,7 @@ Namespace SqlServerStandIn
             If CStr(If(a(0), "")) = "" Then
                 voucher = Db.Tables("tblHRPVMain").Rows.Add(NextID("tblHRPVMain", "PVID"))
             Else
-                voucher = Rows("tblHRPVMain").FirstOrDefault(Function(r) Same(r("PVID"), a(0)))
+                voucher = Find("tblHRPVMain", "PVID", a(0))
                 If voucher Is Nothing Then Return Answer("Success", 0, "RetMsg", "There is no such payment voucher.", "PVID", a(0))
             End If
             For i As Integer = 1 To columns.Length - 1
@@ -417,6 +417,11 @@ Namespace SqlServerStandIn
 
         Private Function Rows(ByVal table As String) As IEnumerable(Of DataRow)
             Return Db.Tables(table).Rows.Cast(Of DataRow)()
+        End Function
+
+        ' The first row whose column holds the value, or Nothing.
+        Private Function Find(ByVal table As String, ByVal column As String, ByVal value As Object) As DataRow
+            Return Rows(table).FirstOrDefault(Function(r) Same(r(column), value))
         End Function
 
         Private Function NextID(ByVal table As String, ByVal column As String) As Integer
