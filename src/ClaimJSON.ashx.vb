@@ -15,7 +15,7 @@ Public Class ClaimJSON
 
 	Sub ProcessRequest(ByVal context As System.Web.HttpContext) Implements System.Web.IHttpHandler.ProcessRequest
 		On Error GoTo L0
-		If Len(NZStr(HttpContext.Current.Items("WebPartID"), "")) <= 0 Then SendJSON(ResultCodes.NoAccess, "AJAX Error")
+		If Len(NZStr(HttpContext.Current.Items("WebPartID"), "")) <= 0 Then SendJSON(ResultCodes.NoAccess, "AJAX Error") : Exit Sub
 
 		Dim Reader As New JsonReader()
 		Dim sJSON As String
@@ -78,6 +78,7 @@ L0:
 					Dim sFilePaths() As String = Directory.GetFiles(sTempPath)
 					For Each sFilePath In sFilePaths
 						Dim FName As New System.IO.FileInfo(sFilePath)
+						If File.Exists(Path.Combine(sDirPath, FName.Name)) Then File.Delete(Path.Combine(sDirPath, FName.Name))
 						FName.MoveTo(System.IO.Path.Combine(sDirPath, FName.Name))
 					Next
 
@@ -97,6 +98,7 @@ L0:
 		Exit Sub
 L0:
 		ModuleLog("ClaimJSON.ashx SaveClaims() Err: " & Err.Number & " " & Err.Description, SeverityLvl.ErrorNotify)
+		SendJSON(ResultCodes.UnhandledErr, "AJAX Error-Please retry. If this happens again, please inform support.")
 	End Sub
 
 	Private Sub ViewClaims(ByVal Data As Object)

@@ -73,6 +73,7 @@ L0:
 		Exit Sub
 L0:
 		ModuleLog("FileUpload.ashx.FileUpload() Err: " & Err.Number & " " & Err.Description, SeverityLvl.ErrorNotify)
+		SendJSON(ResultCodes.UnhandledErr, "AJAX Error-Please retry. If this happens again, please inform support.")
 	End Sub
 
 	Private Sub DownloadFileQS(ByVal context As System.Web.HttpContext)
@@ -258,6 +259,7 @@ L0:
 		Exit Sub
 L0:
 		ModuleLog("FileHandler.ashx DeleteFile() Err: " & Err.Number & " " & Err.Description, SeverityLvl.ErrorNotify)
+		SendJSON(ResultCodes.UnhandledErr, "AJAX Error-Please retry. If this happens again, please inform support.")
 	End Sub
 
 	Private Function IsPlainName(ByVal sName As String) As Boolean

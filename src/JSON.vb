@@ -27,7 +27,7 @@ Public Class HRJSON
 
         'Check Session Expiry
         If Len(NZStr(System.Web.HttpContext.Current.Items("WebPartID"), "")) <= 0 Then
-            SendJSON(ResultCodes.NoAccess, "AJAX Error", "", False, True)
+            SendJSON(ResultCodes.NoAccess, "AJAX Error", "", False, True) : Exit Sub
         End If
 
         Dim json As JsonFx.Json.JsonReader = New JsonReader()
@@ -232,6 +232,8 @@ Public Class HRImage
             PersonDir = sFileDir & IO.Path.DirectorySeparatorChar & PersonID
             FileDir = PersonDir & IO.Path.DirectorySeparatorChar & "TID_" & CurenttID
             Filepath = FileDir & IO.Path.DirectorySeparatorChar & strFilename
+            'Another person's transaction is for HR admins only
+            If PersonID <> GetCurrentPersonID AndAlso NZInt(ExecSQLScalar("SELECT dbo.fnHR_IsHRAdmin(" & GetCurrentLoginID & ");", 240, False, ""), 0) = 0 Then Filepath = String.Empty
         End If
 
 
@@ -240,6 +242,7 @@ Public Class HRImage
 
         If Not IsWithinFolder(PersonDir, FileDir) OrElse Not IsWithinFolder(FileDir, Filepath) OrElse Not IO.File.Exists(Filepath) Then
             Filepath = context.Request.MapPath("../img/noimg.png")
+            strFileExt = ".png"
         End If
 
         'Retrieve ContentType based on Extension

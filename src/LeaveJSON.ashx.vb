@@ -19,7 +19,7 @@ Public Class LeaveJSON : Implements System.Web.IHttpHandler, IReadOnlySessionSta
         On Error GoTo ErrorHandler
 
         'Bail if no access for this webpart!
-        If Len(NZStr(HttpContext.Current.Items("WebPartID"), "")) <= 0 Then SendJSON(ResultCodes.NoAccess, "AJAX Error", "", False, True)
+        If Len(NZStr(HttpContext.Current.Items("WebPartID"), "")) <= 0 Then SendJSON(ResultCodes.NoAccess, "AJAX Error", "", False, True) : Exit Sub
 
         Dim Data As Object
         Dim Reader As JsonReader = New JsonReader
@@ -126,8 +126,8 @@ ErrorHandler:
                         & "INNER JOIN tblHRLookup L ON CT.Name = L.Description " _
                         & "INNER JOIN vwCtcPRoles P ON T.PersonID = P.PersonID " _
                         & "INNER JOIN tblWFCases C ON T.CaseID = C.CaseID " _
-                    & "WHERE (MONTH(AppStartDate) = " & NZInt(Data.Month, 0) & " Or MONTH(AppEndDate) = " & NZInt(Data.Month, 0) & ")" _
-                    & " AND (YEAR(AppStartDate) = " & NZInt(Data.Year, 0) & " OR YEAR(AppEndDate) = " & NZInt(Data.Year, 0) & ")" _
+                    & "WHERE AppStartDate < " & SQLQuotes(DateSerial(NZInt(Data.Year, 0), NZInt(Data.Month, 0) + 1, 1), DBType.DBDate) _
+                    & " AND AppEndDate >= " & SQLQuotes(DateSerial(NZInt(Data.Year, 0), NZInt(Data.Month, 0), 1), DBType.DBDate) _
                     & " AND AppType = 'AP' " _
                     & "AND T.Status = 1 " _
                     & "AND CaseStatus NOT IN ('EndFail') " _
@@ -252,11 +252,6 @@ ErrorHandler:
             Exit Sub
         End If
 
-        If NZInt(Data.TranID, 0) > 0 Then
-            strSQL = "EXEC dbo.spHRLV_CancelLeave " & SQLQuotes(Data.TranID, DBType.DBNumeric) & ", " & SQLQuotes(GetCurrentLoginID(), DBType.DBNumeric) & ", " & SQLQuotes(Data.OutcomeDetails, DBType.DBStringN) & ", 0, '';"
-            Call ExecSQLNonQuery(strSQL, 240, False, "")
-        End If
-
         DT.Clear()
 
         strSQL = "EXEC dbo.spHRLV_InsUpdLeaveInfo " & SQLQuotes(Data.StartDate, DBType.DBStringN) & ", " & SQLQuotes(Data.EndDate, DBType.DBStringN) & ", " & SQLQuotes(Data.Reason, DBType.DBStringN) & ", " & SQLQuotes(Data.CoverPerson, DBType.DBStringN) & ", " & SQLQuotes(Data.CC, DBType.DBStringN) & ", " & SQLQuotes(Data.Dates, DBType.DBStringN) & ", " & SQLQuotes(Data.CatID, DBType.DBNumeric) & ", " & SQLQuotes(Data.Category, DBType.DBStringN) & ", " & SQLQuotes(Data.NoOfDays, DBType.DBNumeric) & ", " & IIf(Len(Data.PID) = 0, 0, SQLQuotes(Data.PID, DBType.DBNumeric)) & ", " & SQLQuotes(Data.UrgentFlag, DBType.DBStringN) & ", " & hasAttachment & ", " & SQLQuotes(GetCurrentLoginID(), DBType.DBNumeric) & "; "
@@ -267,6 +262,11 @@ ErrorHandler:
             objResult.Tbl = New JSONRetTbl(DT, False, False)
             SendJSON_Dynamic(ResultCodes.DBOpGeneralError, DT.Rows(0).Item("RetMsg"), objResult, False, True)
             Exit Sub
+        End If
+
+        If NZInt(Data.TranID, 0) > 0 Then
+            strSQL = "EXEC dbo.spHRLV_CancelLeave " & SQLQuotes(Data.TranID, DBType.DBNumeric) & ", " & SQLQuotes(GetCurrentLoginID(), DBType.DBNumeric) & ", " & SQLQuotes(Data.OutcomeDetails, DBType.DBStringN) & ", 0, '';"
+            Call ExecSQLNonQuery(strSQL, 240, False, "")
         End If
 
 
@@ -310,6 +310,7 @@ ErrorHandler:
                             ModuleLog("zzz Each file found", SeverityLvl.DebugInfo, False, False)
                             Dim fInfo As FileInfo = New FileInfo(strFileName)
                             ModuleLog("zzz File Info created", SeverityLvl.DebugInfo, False, False)
+                            If File.Exists(Path.Combine(strNewFileUploadFolder, fInfo.Name)) Then File.Delete(Path.Combine(strNewFileUploadFolder, fInfo.Name))
                             fInfo.MoveTo(Path.Combine(strNewFileUploadFolder, fInfo.Name))
                             ModuleLog("zzz Move files to destination folder", SeverityLvl.DebugInfo, False, False)
                         Next
@@ -345,7 +346,8 @@ ErrorHandler:
     End Sub
 
     Private Sub GetLeaveApplications(ByVal Data As Object)
-        strSQL = "DECLARE @PersonID int = 0; IF LEN(" & SQLQuotes(Data.PID, DBType.DBStringN) & ") > 0 SET @PersonID = " & SQLQuotes(Data.PID, DBType.DBStringN) & "; ELSE SELECT @PersonID = PersonID FROM vwCtcPRoles WHERE LoginID = " & GetCurrentLoginID() & "; " & vbCrLf
+        Dim PID As Object = IIf(NZInt(ExecSQLScalar("SELECT dbo.fnHR_IsHRAdmin(" & GetCurrentLoginID() & ");", 240, False, ""), 0) = 0, Nothing, Data.PID)
+        strSQL = "DECLARE @PersonID int = 0; IF LEN(" & SQLQuotes(PID, DBType.DBStringN) & ") > 0 SET @PersonID = " & SQLQuotes(PID, DBType.DBStringN) & "; ELSE SELECT @PersonID = PersonID FROM vwCtcPRoles WHERE LoginID = " & GetCurrentLoginID() & "; " & vbCrLf
         strSQL &= "SELECT *, CASE WHEN Category = 'Application' THEN CASE WHEN CaseStatus IN ('Active', 'EndSuccess') THEN CASE WHEN StartDate >= GETDATE() THEN 'Edit' ELSE 'View' END ELSE 'View' END ELSE '' END AS Edit, CASE WHEN Category = 'Application' THEN CASE WHEN CaseStatus IN ('EndFail', 'EndCancel') THEN '' ELSE CASE WHEN StartDate >= GETDATE() THEN 'Cancel' ELSE '' END END ELSE '' END AS Cancel, CASE WHEN CaseStatus = 'Active' OR Approver IS NOT NULL THEN 'Awaiting approval from ' + Approver ELSE Outcomes END AS CaseStatus2 FROM (SELECT T.*, C.Name, WFC.CaseStatus, dbo.fnWF_GetStep_Current_Owners(T.CaseID) AS Approver, dbo.fnWF_GetStep_All_Outcomes(T.CaseID) AS Outcomes FROM tblHRLVTran T INNER JOIN tblHRLVCat C ON T.CatID = C.CatID INNER JOIN tblWFCases WFC ON T.CaseID = WFC.CaseID WHERE T.PersonID = @PersonID"
 
         If NZInt(Data.GetCurrent, 0) > 0 Then
@@ -465,7 +467,7 @@ ErrorHandler:
             strSQL = "DECLARE @PID int = 0; IF LEN(ISNULL(" & SQLQuotes(Data.PID, DBType.DBNumeric) & ", '')) = 0 BEGIN SELECT @PID = PersonID FROM vwCtcPRoles WHERE LoginID = " & Main.GetCurrentLoginID() & "; END ELSE BEGIN SET @PID = " & SQLQuotes(Data.PID, DBType.DBNumeric) & "; END DECLARE @Staff TABLE (EntityID int PRIMARY KEY); DECLARE @IncludeRoleName nvarchar(MAX); SELECT @IncludeRoleName = Description FROM tblHRLookup WHERE LookupCat = 'HRSettings' and LookupKey = 'IncludeRoleName'; INSERT INTO @Staff (EntityID) SELECT DISTINCT PR.PersonID FROM tblCtcGroupsLayout GL INNER JOIN tblCtcGroupsLayout GL2 ON GL.ChildGroupID = GL2.ParentGroupID INNER JOIN tblCtcRoleGDA GDA ON GL2.ChildGroupID = GDA.GroupID INNER JOIN vwCtcPRoles PR ON GDA.PersonID = PR.PersonID LEFT JOIN tblHRStaff S ON S.PersonID = PR.PersonID WHERE GL.ParentGroupID = (SELECT Description FROM tblHRLookup WHERE LookupCat = 'HRSettings' AND LookupKey = 'BaseGroupID') AND GDA.RoleID IN (SELECT DISTINCT RoleID FROM tblCtcRoleTags WHERE TagName IN (SELECT * FROM dbo.tfMain_StrToTblStr(@IncludeRoleName, '•'))) AND LEN(ISNULL(PR.Organisation,'')) = 0 UNION SELECT DISTINCT PR.PersonID FROM tblHRStaff S INNER JOIN vwCtcPRoles PR ON S.PersonID = PR.PersonID; SELECT * FROM tblCtcPersons P INNER JOIN tblCtcRoles R ON P.DefaultRoleID=R.RoleID INNER JOIN tblHRStaff S ON P.PersonID=S.PersonID INNER JOIN @Staff ST ON P.PersonID=ST.EntityID"
         Else
             ModuleLog("GetEmployees - NOT Admin", SeverityLvl.ErrorNotify, False, False)
-            strSQL = "DECLARE @PID int = 0; IF LEN(ISNULL(" & SQLQuotes(Data.PID, DBType.DBNumeric) & ", '')) = 0 BEGIN SELECT @PID = PersonID FROM vwCtcPRoles WHERE LoginID = " & Main.GetCurrentLoginID() & "; END ELSE BEGIN SET @PID = " & SQLQuotes(Data.PID, DBType.DBNumeric) & "; END DECLARE @Staff TABLE (EntityID int PRIMARY KEY); DECLARE @IncludeRoleName nvarchar(MAX); SELECT @IncludeRoleName = Description FROM tblHRLookup WHERE LookupCat = 'HRSettings' and LookupKey = 'IncludeRoleName'; INSERT INTO @Staff (EntityID) SELECT DISTINCT PR.PersonID FROM tblCtcGroupsLayout GL INNER JOIN tblCtcGroupsLayout GL2 ON GL.ChildGroupID = GL2.ParentGroupID INNER JOIN tblCtcRoleGDA GDA ON GL2.ChildGroupID = GDA.GroupID INNER JOIN vwCtcPRoles PR ON GDA.PersonID = PR.PersonID LEFT JOIN tblHRStaff S ON S.PersonID = PR.PersonID WHERE GL.ParentGroupID = (SELECT Description FROM tblHRLookup WHERE LookupCat = 'HRSettings' AND LookupKey = 'BaseGroupID') AND GL2.ParentGroupID IN (SELECT GroupID FROM tblCtcRoleGDA WHERE Depth = 0 AND PersonID = @PID AND (ConsolidatedBitMask & 12 > 0)) AND GDA.RoleID IN (SELECT DISTINCT RoleID FROM tblCtcRoleTags WHERE TagName IN (SELECT * FROM dbo.tfMain_StrToTblStr(@IncludeRoleName, '•'))) AND LEN(ISNULL(PR.Organisation,'')) = 0; SELECT * FROM tblCtcPersons P INNER JOIN tblCtcRoles R ON P.DefaultRoleID=R.RoleID INNER JOIN tblHRStaff S ON P.PersonID=S.PersonID INNER JOIN @Staff ST ON P.PersonID=ST.EntityID"
+            strSQL = "DECLARE @PID int = 0; SELECT @PID = PersonID FROM vwCtcPRoles WHERE LoginID = " & Main.GetCurrentLoginID() & "; DECLARE @Staff TABLE (EntityID int PRIMARY KEY); DECLARE @IncludeRoleName nvarchar(MAX); SELECT @IncludeRoleName = Description FROM tblHRLookup WHERE LookupCat = 'HRSettings' and LookupKey = 'IncludeRoleName'; INSERT INTO @Staff (EntityID) SELECT DISTINCT PR.PersonID FROM tblCtcGroupsLayout GL INNER JOIN tblCtcGroupsLayout GL2 ON GL.ChildGroupID = GL2.ParentGroupID INNER JOIN tblCtcRoleGDA GDA ON GL2.ChildGroupID = GDA.GroupID INNER JOIN vwCtcPRoles PR ON GDA.PersonID = PR.PersonID LEFT JOIN tblHRStaff S ON S.PersonID = PR.PersonID WHERE GL.ParentGroupID = (SELECT Description FROM tblHRLookup WHERE LookupCat = 'HRSettings' AND LookupKey = 'BaseGroupID') AND GL2.ParentGroupID IN (SELECT GroupID FROM tblCtcRoleGDA WHERE Depth = 0 AND PersonID = @PID AND (ConsolidatedBitMask & 12 > 0)) AND GDA.RoleID IN (SELECT DISTINCT RoleID FROM tblCtcRoleTags WHERE TagName IN (SELECT * FROM dbo.tfMain_StrToTblStr(@IncludeRoleName, '•'))) AND LEN(ISNULL(PR.Organisation,'')) = 0; SELECT * FROM tblCtcPersons P INNER JOIN tblCtcRoles R ON P.DefaultRoleID=R.RoleID INNER JOIN tblHRStaff S ON P.PersonID=S.PersonID INNER JOIN @Staff ST ON P.PersonID=ST.EntityID"
         End If
 
         If HasProperty(Data, "Type") Then

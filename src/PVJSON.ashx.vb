@@ -16,7 +16,7 @@ Public Class PVJSON
 
         'Security Check
         If Len(NZStr(HttpContext.Current.Items("WebPartID"), "")) <= 0 Then
-            modJSON.SendJSON(modJSON.ResultCodes.NoAccess, "AJAX Error", "", False, True)
+            modJSON.SendJSON(modJSON.ResultCodes.NoAccess, "AJAX Error", "", False, True) : Exit Sub
         End If
 
         Dim reader As New JsonReader()
@@ -129,6 +129,7 @@ ErrHandler:
                                 Dim fiStart As System.IO.FileInfo = New FileInfo(Fi)
                                 ModuleLog("zzz File Info created", modLogging.SeverityLvl.DebugInfo)
 
+                                If File.Exists(Path.Combine(sDestFolder, fiStart.Name)) Then File.Delete(Path.Combine(sDestFolder, fiStart.Name))
                                 fiStart.MoveTo(Path.Combine(sDestFolder, fiStart.Name))
                                 ModuleLog("zzz Move files to destination folder", modLogging.SeverityLvl.DebugInfo)
                             Next

@@ -50,6 +50,7 @@ Module modHRLeave
         Dim writer As TextWriter = File.AppendText(filePath1)
         writer.Write(Now & " -> " & strData & vbCrLf)
         writer.Close()
+        Log = True
 
 Err_Handler:
         writer = Nothing

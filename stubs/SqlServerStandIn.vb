@@ -259,15 +259,15 @@ Namespace SqlServerStandIn
         End Function
 
         Private Function MovementChart(ByVal s As String) As SqlResult
-            Dim month As Integer = CInt(Regex.Match(s, "MONTH\(AppStartDate\) = (\d+)").Groups(1).Value)
-            Dim year As Integer = CInt(Regex.Match(s, "YEAR\(AppStartDate\) = (\d+)").Groups(1).Value)
+            Dim nextMonth As Date = CDate(ToDate(Value(Regex.Match(s, "AppStartDate < " & Lit).Groups(1).Value)))
+            Dim monthStart As Date = CDate(ToDate(Value(Regex.Match(s, "AppEndDate >= " & Lit).Groups(1).Value)))
             Dim table As New DataTable
             For Each column As String In {"DisplayName", "PersonID", "RawJSON", "CaseStatus", "LookupKey", "Name"}
                 table.Columns.Add(column, If(column = "PersonID", GetType(Integer), GetType(String)))
             Next
             For Each t As DataRow In Rows("tblHRLVTran").Where(Function(r) Same(r("AppType"), "AP") AndAlso Same(r("Status"), 1) AndAlso Not Same(r("CaseStatus"), "EndFail")).OrderBy(Function(r) CInt(r("PersonID"))).ThenBy(Function(r) CDate(r("StartDate")))
                 Dim startDate As Date = CDate(t("StartDate")), endDate As Date = CDate(t("EndDate"))
-                If Not (startDate.Month = month OrElse endDate.Month = month) OrElse Not (startDate.Year = year OrElse endDate.Year = year) Then Continue For
+                If startDate >= nextMonth OrElse endDate < monthStart Then Continue For
                 Dim category As DataRow = Find("tblHRLVCat", "CatID", t("CatID"))
                 Dim person As DataRow = Find("People", "PersonID", t("PersonID"))
                 If category Is Nothing OrElse person Is Nothing Then Continue For

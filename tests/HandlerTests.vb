@@ -21,7 +21,8 @@ Public Class HandlerTests
         Assert.Equal("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet", download.Content.Headers.ContentType.MediaType)
         Assert.Equal("sheet", download.Content.ReadAsStringAsync().Result)
 
-        Assert.Equal(pvid, CInt(Voucher(CStr(pvid), "Other vendor")("RetData")("Tbl")(0)("PVID")))
+        Assert.Equal(pvid, CInt(Voucher(CStr(pvid), "Other vendor", Site.Upload("PaymentVoucherSettings", "invoice.xlsx", "sheet 2"))("RetData")("Tbl")(0)("PVID")))
+        Assert.Equal("sheet 2", Site.GetUrl("../" & CStr(file("URL")).Replace("../", "")).Content.ReadAsStringAsync().Result)
         Assert.Equal(10003, CInt(Voucher("99999", "Nobody")("RetVal")))
     End Sub
 
@@ -58,6 +59,8 @@ Public Class HandlerTests
         Dim tranImage As HttpResponseMessage = Site.GetUrl("HRImage.ashx?F=mc.pdf&C=" & tranID)
         Assert.Equal("application/pdf", tranImage.Content.Headers.ContentType.MediaType)
         Assert.Equal("%PDF", tranImage.Content.ReadAsStringAsync().Result)
+        Assert.Equal("%PDF", Site.GetUrl("HRImage.ashx?F=mc.pdf&C=" & tranID, 1).Content.ReadAsStringAsync().Result)
+        Assert.Equal(noimg, Site.GetUrl("HRImage.ashx?F=mc.pdf&C=" & tranID, 3).Content.ReadAsByteArrayAsync().Result)
         Assert.Equal(noimg, Site.GetUrl("HRImage.ashx?F=../Temp/me.gif&C=" & tranID).Content.ReadAsByteArrayAsync().Result)
     End Sub
 
@@ -70,5 +73,6 @@ Public Class HandlerTests
         Assert.Equal("Taxi", CStr(viewed("Purpose")))
         Assert.Equal("receipt.png•", CStr(viewed("FileName")))
         Assert.Equal(10099, CInt(Site.Post("ClaimJSON.ashx", "ViewClaims", "{""RecID"":""99999""}")("RetVal")))
+        Assert.Equal(10099, CInt(Site.Post("ClaimJSON.ashx", "SaveClaims", claim.Replace(folder, "no-such-upload"))("RetVal")))
     End Sub
 End Class

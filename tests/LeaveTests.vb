@@ -11,8 +11,8 @@ Public Class LeaveTests
                          """,""Dates"":"""",""Reason"":""Family's trip"",""CoverPerson"":"""",""CC"":"""",""Category"":""Application"",""UrgentFlag"":"""",""OutcomeDetails"":""changed"",""Attachment"":""" & attachment & """}")
     End Function
 
-    Private Function Applications(ByVal filter As String, Optional ByVal login As Integer = 2) As JArray
-        Return CType(Site.Post("LeaveJSON.ashx", "GetLeaveApplications", "{""PID"":"""",""GetCurrent"":0" & filter & "}", login)("RetData")("Tbl"), JArray)
+    Private Function Applications(ByVal filter As String, Optional ByVal login As Integer = 2, Optional ByVal pid As String = "") As JArray
+        Return CType(Site.Post("LeaveJSON.ashx", "GetLeaveApplications", "{""PID"":""" & pid & """,""GetCurrent"":0" & filter & "}", login)("RetData")("Tbl"), JArray)
     End Function
 
     Private Function Row(ByVal rows As JArray, ByVal tranID As Integer) As JToken
@@ -65,6 +65,8 @@ Public Class LeaveTests
         Assert.Null(Row(Applications(",""ShowApproved"":""1"""), tranID))
         Assert.Null(Row(Applications(",""CatID"":2"), tranID))
         Assert.Empty(Applications(",""ShowApplications"":""1""", 1))
+        Assert.NotNull(Row(Applications("", 1, "102"), tranID))
+        Assert.Empty(Applications("", 3, "102"))
     End Sub
 
     <Fact>
@@ -75,6 +77,10 @@ Public Class LeaveTests
         Assert.Equal("AL", CStr(july.Single()("LookupKey")))
         Assert.Single(Site.Post("LeaveJSON.ashx", "GetMovementChartInfo", "{""Month"":8,""Year"":2031}")("RetData")("Tbl"))
         Assert.Empty(Site.Post("LeaveJSON.ashx", "GetMovementChartInfo", "{""Month"":9,""Year"":2031}")("RetData")("Tbl"))
+        Apply("2031-10-30", "2031-12-02", 34)
+        Assert.Single(Site.Post("LeaveJSON.ashx", "GetMovementChartInfo", "{""Month"":11,""Year"":2031}")("RetData")("Tbl"))
+        Apply("2032-12-30", "2033-01-02", 4)
+        Assert.Empty(Site.Post("LeaveJSON.ashx", "GetMovementChartInfo", "{""Month"":12,""Year"":2033}")("RetData")("Tbl"))
     End Sub
 
     <Fact>
@@ -116,11 +122,12 @@ Public Class LeaveTests
 
     <Fact>
     Public Sub EmployeesDifferForAdminAndStaff()
-        Dim names = Function(login As Integer, type As String) Site.Post("LeaveJSON.ashx", "GetEmployees", "{""PID"":""""" & type & "}", login)("RetData")("Tbl").Select(Function(p) CStr(p("DisplayName"))).ToArray()
-        Assert.Equal({"Ann Admin", "Sam Staff", "Lee Left"}, names(1, ""))
-        Assert.Equal({"Sam Staff", "Lee Left"}, names(2, ""))
-        Assert.Equal({"Ann Admin", "Sam Staff"}, names(1, ",""Type"":""Existing"""))
-        Assert.Equal({"Lee Left"}, names(2, ",""Type"":""Past"""))
+        Dim names = Function(login As Integer, pid As String, type As String) Site.Post("LeaveJSON.ashx", "GetEmployees", "{""PID"":""" & pid & """" & type & "}", login)("RetData")("Tbl").Select(Function(p) CStr(p("DisplayName"))).ToArray()
+        Assert.Equal({"Ann Admin", "Sam Staff", "Lee Left"}, names(1, "", ""))
+        Assert.Equal({"Sam Staff", "Lee Left"}, names(2, "", ""))
+        Assert.Equal({"Sam Staff", "Lee Left"}, names(2, "101", ""))
+        Assert.Equal({"Ann Admin", "Sam Staff"}, names(1, "", ",""Type"":""Existing"""))
+        Assert.Equal({"Lee Left"}, names(2, "", ",""Type"":""Past"""))
     End Sub
 
     <Fact>
