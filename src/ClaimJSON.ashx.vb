@@ -78,7 +78,7 @@ L0:
 					Dim sFilePaths() As String = Directory.GetFiles(sTempPath)
 					For Each sFilePath In sFilePaths
 						Dim FName As New System.IO.FileInfo(sFilePath)
-						If File.Exists(Path.Combine(sDirPath, FName.Name)) Then File.Delete(Path.Combine(sDirPath, FName.Name))
+						File.Delete(Path.Combine(sDirPath, FName.Name))
 						FName.MoveTo(System.IO.Path.Combine(sDirPath, FName.Name))
 					Next
 

@@ -310,7 +310,7 @@ ErrorHandler:
                             ModuleLog("zzz Each file found", SeverityLvl.DebugInfo, False, False)
                             Dim fInfo As FileInfo = New FileInfo(strFileName)
                             ModuleLog("zzz File Info created", SeverityLvl.DebugInfo, False, False)
-                            If File.Exists(Path.Combine(strNewFileUploadFolder, fInfo.Name)) Then File.Delete(Path.Combine(strNewFileUploadFolder, fInfo.Name))
+                            File.Delete(Path.Combine(strNewFileUploadFolder, fInfo.Name))
                             fInfo.MoveTo(Path.Combine(strNewFileUploadFolder, fInfo.Name))
                             ModuleLog("zzz Move files to destination folder", SeverityLvl.DebugInfo, False, False)
                         Next

@@ -129,7 +129,7 @@ ErrHandler:
                                 Dim fiStart As System.IO.FileInfo = New FileInfo(Fi)
                                 ModuleLog("zzz File Info created", modLogging.SeverityLvl.DebugInfo)
 
-                                If File.Exists(Path.Combine(sDestFolder, fiStart.Name)) Then File.Delete(Path.Combine(sDestFolder, fiStart.Name))
+                                File.Delete(Path.Combine(sDestFolder, fiStart.Name))
                                 fiStart.MoveTo(Path.Combine(sDestFolder, fiStart.Name))
                                 ModuleLog("zzz Move files to destination folder", modLogging.SeverityLvl.DebugInfo)
                             Next
