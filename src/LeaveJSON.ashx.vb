@@ -346,7 +346,7 @@ ErrorHandler:
     End Sub
 
     Private Sub GetLeaveApplications(ByVal Data As Object)
-        Dim PID As Object = IIf(NZInt(ExecSQLScalar("SELECT dbo.fnHR_IsHRAdmin(" & GetCurrentLoginID() & ");", 240, False, ""), 0) = 0, Nothing, Data.PID)
+        Dim PID As Object = If(Len(NZStr(Data.PID, "")) = 0 OrElse NZInt(ExecSQLScalar("SELECT dbo.fnHR_IsHRAdmin(" & GetCurrentLoginID() & ");", 240, False, ""), 0) = 0, Nothing, Data.PID)
         strSQL = "DECLARE @PersonID int = 0; IF LEN(" & SQLQuotes(PID, DBType.DBStringN) & ") > 0 SET @PersonID = " & SQLQuotes(PID, DBType.DBStringN) & "; ELSE SELECT @PersonID = PersonID FROM vwCtcPRoles WHERE LoginID = " & GetCurrentLoginID() & "; " & vbCrLf
         strSQL &= "SELECT *, CASE WHEN Category = 'Application' THEN CASE WHEN CaseStatus IN ('Active', 'EndSuccess') THEN CASE WHEN StartDate >= GETDATE() THEN 'Edit' ELSE 'View' END ELSE 'View' END ELSE '' END AS Edit, CASE WHEN Category = 'Application' THEN CASE WHEN CaseStatus IN ('EndFail', 'EndCancel') THEN '' ELSE CASE WHEN StartDate >= GETDATE() THEN 'Cancel' ELSE '' END END ELSE '' END AS Cancel, CASE WHEN CaseStatus = 'Active' OR Approver IS NOT NULL THEN 'Awaiting approval from ' + Approver ELSE Outcomes END AS CaseStatus2 FROM (SELECT T.*, C.Name, WFC.CaseStatus, dbo.fnWF_GetStep_Current_Owners(T.CaseID) AS Approver, dbo.fnWF_GetStep_All_Outcomes(T.CaseID) AS Outcomes FROM tblHRLVTran T INNER JOIN tblHRLVCat C ON T.CatID = C.CatID INNER JOIN tblWFCases WFC ON T.CaseID = WFC.CaseID WHERE T.PersonID = @PersonID"
 
