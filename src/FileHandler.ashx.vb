@@ -67,7 +67,7 @@ L0:
 
 			HttpContext.Current.Response.ContentType = "text/plain"
 			HttpContext.Current.Response.AppendHeader("charset", "UTF-8")
-			HttpContext.Current.Response.Write(GetJSONStr(-1, "File uploaded successfully.", sFolder))
+			HttpContext.Current.Response.Write(GetJSONStr(ResultCodes.Success, "File uploaded successfully.", sFolder))
 		End If
 
 		Exit Sub

@@ -50,7 +50,7 @@ Public Class HRJSON
         Exit Sub
 errorhandler:
         ModuleLog("Error in HRJSON.ashx.ProcessRequest() : " & Err.Number & ", Description: " & Err.Description & ", Error: " & Err.ToString, SeverityLvl.ErrorNotifyUrgent, False, False)
-        SendJSON(10099, "AJAX Error-Please retry. If this happens again, please inform support.", "", False, True) : Exit Sub
+        SendJSON(ResultCodes.UnhandledErr, "AJAX Error-Please retry. If this happens again, please inform support.", "", False, True) : Exit Sub
     End Sub
 
     Private Sub UpdateLookup(ByVal Data As Object)
