@@ -14,7 +14,7 @@ Public Class ClaimJSON
 	Dim sFileDir As String = System.Configuration.ConfigurationManager.AppSettings("FilePath")
 
 	Sub ProcessRequest(ByVal context As System.Web.HttpContext) Implements System.Web.IHttpHandler.ProcessRequest
-		On Error GoTo L0
+		On Error GoTo ErrorHandler
 		If Len(NZStr(HttpContext.Current.Items("WebPartID"), "")) <= 0 Then SendJSON(ResultCodes.NoAccess, "AJAX Error") : Exit Sub
 
 		Dim Reader As New JsonReader()
@@ -42,13 +42,13 @@ Public Class ClaimJSON
 
 		Exit Sub
 
-L0:
+ErrorHandler:
 		ModuleLog("Error in ClaimJSON.ashx.ProcessRequest() : " & Err.Number & ", Description: " & Err.Description & ", Error: " & Err.ToString, SeverityLvl.ErrorNotifyUrgent)
 		SendJSON(ResultCodes.UnhandledErr, "AJAX Error-Please retry. If this happens again, please inform support.")
 	End Sub
 
 	Private Sub SaveClaims(ByVal Data As Object)
-		On Error GoTo L0
+		On Error GoTo ErrorHandler
 
 		Dim sMsg As String = String.Empty
 		Dim sRecType As String = String.Empty
@@ -96,7 +96,7 @@ L0:
 		End If
 
 		Exit Sub
-L0:
+ErrorHandler:
 		ModuleLog("ClaimJSON.ashx SaveClaims() Err: " & Err.Number & " " & Err.Description, SeverityLvl.ErrorNotify)
 		SendJSON(ResultCodes.UnhandledErr, "AJAX Error-Please retry. If this happens again, please inform support.")
 	End Sub

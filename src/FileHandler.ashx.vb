@@ -11,7 +11,7 @@ Public Class FileHandler
 	Private DT2 As DataTable = Nothing
 
 	Sub ProcessRequest(ByVal context As System.Web.HttpContext) Implements System.Web.IHttpHandler.ProcessRequest
-		On Error GoTo L0
+		On Error GoTo ErrorHandler
 
 		Dim Reader As New JsonReader()
 		Dim sJSON As String
@@ -44,13 +44,13 @@ Public Class FileHandler
 
 		Exit Sub
 
-L0:
+ErrorHandler:
 		ModuleLog("Error in FileHandler.ashx.ProcessRequest() : " & Err.Number & ", Description: " & Err.Description & ", Error: " & Err.ToString, SeverityLvl.ErrorNotifyUrgent)
 		SendJSON(ResultCodes.UnhandledErr, "AJAX Error-Please retry. If this happens again, please inform support.")
 	End Sub
 
 	Private Sub FileUpload(ByVal context As System.Web.HttpContext)
-		On Error GoTo L0
+		On Error GoTo ErrorHandler
 		If context.Request.Files.Count > 0 Then
 			Dim sLookupUploadPath, sFullPath, sFolder As String
 			Dim sCat As String = NZStr(context.Request.Form.GetValues("LookupCat")(0), "")
@@ -71,7 +71,7 @@ L0:
 		End If
 
 		Exit Sub
-L0:
+ErrorHandler:
 		ModuleLog("FileUpload.ashx.FileUpload() Err: " & Err.Number & " " & Err.Description, SeverityLvl.ErrorNotify)
 		SendJSON(ResultCodes.UnhandledErr, "AJAX Error-Please retry. If this happens again, please inform support.")
 	End Sub
@@ -233,7 +233,7 @@ L0:
 	End Sub
 
 	Private Sub DeleteFile(ByVal Data As Object)
-		On Error GoTo L0
+		On Error GoTo ErrorHandler
 		Dim sFilePath As String
 
 		Dim sFileName As String = NZStr(Data.FileName, "")
@@ -257,7 +257,7 @@ L0:
 		End If
 
 		Exit Sub
-L0:
+ErrorHandler:
 		ModuleLog("FileHandler.ashx DeleteFile() Err: " & Err.Number & " " & Err.Description, SeverityLvl.ErrorNotify)
 		SendJSON(ResultCodes.UnhandledErr, "AJAX Error-Please retry. If this happens again, please inform support.")
 	End Sub
