@@ -21,7 +21,7 @@ Public Class PVJSON
 
         Dim reader As New JsonReader()
         Dim rawdata As String = If(context.Request.Form("data") Is Nothing, modJSON.GetPOSTParams_IECrossDomain_BugFix(context.Request)("data"), context.Request.Form("data"))
-        Dim o = reader.Read(rawdata)
+        Dim Data = reader.Read(rawdata)
 
         Dim PMOption As Integer
         Dim LookupKey As String = String.Empty
@@ -30,10 +30,10 @@ Public Class PVJSON
         Dim DT1 As System.Data.DataTable = Nothing
 
         Select Case context.Request.Params("Action")
-            Case "InsUpdPaymentVoucherInfo" : InsUpdPaymentVoucherInfo(o)
+            Case "InsUpdPaymentVoucherInfo" : InsUpdPaymentVoucherInfo(Data)
 
             Case "GetFileListByPVID"
-                GetFileListByPVID(o)
+                GetFileListByPVID(Data)
 
         End Select
 
@@ -46,17 +46,17 @@ ErrHandler:
     Private Sub GetFileListByPVID(Data As Object)
         Dim LookupCat As String = NZStr(Data.LookupCat, "")
         Dim iPVID As Integer = NZInt(Data.PVID, 0)
-        Dim Dir As String = GetFileUploadFolderPath(LookupCat, iPVID)
+        Dim folder As String = GetFileUploadFolderPath(LookupCat, iPVID)
 
         Dim dtFiles As New DataTable
         dtFiles.Columns.Add("Filename")
         dtFiles.Columns.Add("URL")
 
-        If System.IO.Directory.Exists(Dir) Then
-            Dim d As New System.IO.DirectoryInfo(Dir)
+        If System.IO.Directory.Exists(folder) Then
+            Dim DirInfo As New System.IO.DirectoryInfo(folder)
             Dim Prefix As String = "../HR/FileHandler.ashx?Action=DownloadFilePVID&cat=" & HttpUtility.UrlEncode(LookupCat) & "&pvid=" & iPVID & "&FN="
 
-            For Each fi In d.GetFiles()
+            For Each fi In DirInfo.GetFiles()
                 Dim dr As DataRow = dtFiles.NewRow
                 dr("Filename") = fi.Name
                 dr("URL") = Prefix & HttpUtility.UrlEncode(fi.Name)
@@ -64,9 +64,9 @@ ErrHandler:
             Next
         End If
 
-        Dim o As Object = New System.Dynamic.ExpandoObject
-        o.Tbl = New JSONRetTbl(dtFiles, False, False)
-        modJSON.SendJSON_Dynamic(modJSON.ResultCodes.Success, "", o, False, True)
+        Dim objResult As Object = New System.Dynamic.ExpandoObject
+        objResult.Tbl = New JSONRetTbl(dtFiles, False, False)
+        modJSON.SendJSON_Dynamic(modJSON.ResultCodes.Success, "", objResult, False, True)
 
     End Sub
 
@@ -74,7 +74,7 @@ ErrHandler:
         Dim PVID As Integer
         Dim hasAtt As String = String.Empty
         Dim Attachment As String = String.Empty
-        Dim o As Object = New System.Dynamic.ExpandoObject
+        Dim objResult As Object = New System.Dynamic.ExpandoObject
 
         If modJSON.HasProperty(Data, "Attachment") Then
             ModuleLog("zzz Data.Attachment: " & NZStr(Data.Attachment, ""))
@@ -99,8 +99,8 @@ ErrHandler:
         ExecSQLDR(strSQL, DT, 240, False, "")
 
         If NZInt(DT.Rows(0).Item("Success"), 0) = 0 Then
-            o.Tbl = New JSONRetTbl(DT, False, False)
-            modJSON.SendJSON_Dynamic(modJSON.ResultCodes.InvalidInput, DT.Rows(0).Item("RetMsg"), o, False, True)
+            objResult.Tbl = New JSONRetTbl(DT, False, False)
+            modJSON.SendJSON_Dynamic(modJSON.ResultCodes.InvalidInput, DT.Rows(0).Item("RetMsg"), objResult, False, True)
             Exit Sub
         Else
 
@@ -124,13 +124,13 @@ ErrHandler:
                             Dim Files As String() = Directory.GetFiles(sSourceFolder)
                             ModuleLog("zzz Get files", modLogging.SeverityLvl.DebugInfo)
 
-                            For Each Fi As String In Files
+                            For Each sFile As String In Files
                                 ModuleLog("zzz Each file found", modLogging.SeverityLvl.DebugInfo)
-                                Dim fiStart As System.IO.FileInfo = New FileInfo(Fi)
+                                Dim fInfo As System.IO.FileInfo = New FileInfo(sFile)
                                 ModuleLog("zzz File Info created", modLogging.SeverityLvl.DebugInfo)
 
-                                File.Delete(Path.Combine(sDestFolder, fiStart.Name))
-                                fiStart.MoveTo(Path.Combine(sDestFolder, fiStart.Name))
+                                File.Delete(Path.Combine(sDestFolder, fInfo.Name))
+                                fInfo.MoveTo(Path.Combine(sDestFolder, fInfo.Name))
                                 ModuleLog("zzz Move files to destination folder", modLogging.SeverityLvl.DebugInfo)
                             Next
 
@@ -145,8 +145,8 @@ ErrHandler:
 
         End If
 
-        o.Tbl = New JSONRetTbl(DT, False, False)
-        modJSON.SendJSON_Dynamic(modJSON.ResultCodes.Success, DT.Rows(0).Item("RetMsg"), o, False, True)
+        objResult.Tbl = New JSONRetTbl(DT, False, False)
+        modJSON.SendJSON_Dynamic(modJSON.ResultCodes.Success, DT.Rows(0).Item("RetMsg"), objResult, False, True)
 
     End Sub
 
