@@ -67,19 +67,19 @@ ErrorHandler:
 			'Move files from TEMP folder to FILES folder for the current UserID and current year-month
 			Dim sTempFileDir As String = ExecSQLScalar("SELECT Description FROM tblHRLookup WHERE LookupCat = 'ClaimsSettings' AND LookupKey = 'TempFileDir';")
 			Dim sFileDir As String = ExecSQLScalar("SELECT Description FROM tblHRLookup WHERE LookupCat = 'ClaimsSettings' AND LookupKey = 'FileDir';")
-			Dim sFiles() As String = NZStr(Data.Attachment, "").Split("•")
+			Dim sFolders() As String = NZStr(Data.Attachment, "").Split("•")
 			Dim sDirPath As String = Path.Combine(sFileDir, Now.Year, Now.ToString("MMM"), GetCurrentLoginID, NZStr(DT2.Rows(0)("InvRecID"), ""))
 			If Not Directory.Exists(sDirPath) Then
 				Directory.CreateDirectory(sDirPath)
 			End If
-			For Each sFolder In sFiles
+			For Each sFolder In sFolders
 				If Not String.IsNullOrEmpty(sFolder) AndAlso IsPlainName(sFolder) Then
 					Dim sTempPath As String = Path.Combine(sTempFileDir, sFolder)
 					Dim sFilePaths() As String = Directory.GetFiles(sTempPath)
 					For Each sFilePath In sFilePaths
-						Dim FName As New System.IO.FileInfo(sFilePath)
-						File.Delete(Path.Combine(sDirPath, FName.Name))
-						FName.MoveTo(System.IO.Path.Combine(sDirPath, FName.Name))
+						Dim fInfo As New System.IO.FileInfo(sFilePath)
+						File.Delete(Path.Combine(sDirPath, fInfo.Name))
+						fInfo.MoveTo(System.IO.Path.Combine(sDirPath, fInfo.Name))
 					Next
 
 					'Delete folder from Temp directory
@@ -110,17 +110,17 @@ ErrorHandler:
 		DT.Columns.Add("FileName")
 		Dim sFileDir As String = ExecSQLScalar("SELECT Description FROM tblHRLookup WHERE LookupCat = 'ClaimsSettings' AND LookupKey = 'FileDir';")
 		Dim FileName As String = String.Empty
-		Dim FilePath() As String = Directory.GetFiles(Path.Combine(sFileDir, Now.Year, Now.ToString("MMM"), GetCurrentLoginID, NZStr(DT.Rows(0)("InvRecID"), "")))
-		For Each sFile In FilePath
+		Dim sFilePaths() As String = Directory.GetFiles(Path.Combine(sFileDir, Now.Year, Now.ToString("MMM"), GetCurrentLoginID, NZStr(DT.Rows(0)("InvRecID"), "")))
+		For Each sFile In sFilePaths
 			Dim Fileinfo As New System.IO.FileInfo(sFile)
 			FileName = FileName & Fileinfo.Name & "•"
 		Next
 		DT.Rows(0)("FileName") = FileName
 
-		Dim sDynJSON As Object = New System.Dynamic.ExpandoObject
-		sDynJSON.Tbl = New JSONRetTbl(DT, False)
+		Dim objResult As Object = New System.Dynamic.ExpandoObject
+		objResult.Tbl = New JSONRetTbl(DT, False)
 
-		SendJSON_Dynamic(ResultCodes.Success, "", sDynJSON)
+		SendJSON_Dynamic(ResultCodes.Success, "", objResult)
 	End Sub
 
 	Private Function IsPlainName(ByVal sName As String) As Boolean
