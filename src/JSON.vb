@@ -212,7 +212,7 @@ Public Class HRImage
 
         Dim ContentType As String = String.Empty
         Dim strFilename, strFileExt As String
-        Dim CurenttID As String
+        Dim CurrentTID As String
         Dim PersonID As Integer
         Dim H_Content As String
         Dim Filepath As String
@@ -220,17 +220,17 @@ Public Class HRImage
 
         'Retrieve Filename
         strFilename = context.Request.Params("F")
-        CurenttID = context.Request.Params("C")
+        CurrentTID = context.Request.Params("C")
 
         'Retrieve full path
-        If String.IsNullOrEmpty(CurenttID) Then
+        If String.IsNullOrEmpty(CurrentTID) Then
             PersonDir = sFileDir & IO.Path.DirectorySeparatorChar & GetCurrentPersonID
             FileDir = PersonDir & IO.Path.DirectorySeparatorChar & "Temp"
             Filepath = FileDir & IO.Path.DirectorySeparatorChar & strFilename
         Else
-            PersonID = ExecSQLScalar("SELECT PersonID FROM tblHRLVTran WHERE TranID = " & SQLQuotes(CurenttID, DBType.DBStringN), 240, False, "")
+            PersonID = ExecSQLScalar("SELECT PersonID FROM tblHRLVTran WHERE TranID = " & SQLQuotes(CurrentTID, DBType.DBStringN), 240, False, "")
             PersonDir = sFileDir & IO.Path.DirectorySeparatorChar & PersonID
-            FileDir = PersonDir & IO.Path.DirectorySeparatorChar & "TID_" & CurenttID
+            FileDir = PersonDir & IO.Path.DirectorySeparatorChar & "TID_" & CurrentTID
             Filepath = FileDir & IO.Path.DirectorySeparatorChar & strFilename
             'Another person's transaction is for HR admins only
             If PersonID <> GetCurrentPersonID AndAlso NZInt(ExecSQLScalar("SELECT dbo.fnHR_IsHRAdmin(" & GetCurrentLoginID & ");", 240, False, ""), 0) = 0 Then Filepath = String.Empty

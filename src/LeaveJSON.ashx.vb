@@ -39,7 +39,7 @@ Public Class LeaveJSON : Implements System.Web.IHttpHandler, IReadOnlySessionSta
         Dim strDescription As String = ""
 
         Dim LVCatID As Integer = 0
-        Dim NoLists As DataTable = Nothing
+        Dim dtCategories As DataTable = Nothing
 
         Select Case context.Request.Params("Action")
             Case "GetMovementChartInfo"
@@ -50,9 +50,9 @@ Public Class LeaveJSON : Implements System.Web.IHttpHandler, IReadOnlySessionSta
 
             Case "GetLeaveCategory"
                 strSQL = "SELECT * FROM tblHRLVCat;"
-                ExecSQLDR(strSQL, NoLists, 240, False, "")
+                ExecSQLDR(strSQL, dtCategories, 240, False, "")
                 Dim objResult As Object = New ExpandoObject()
-                objResult.Tbl = New JSONRetTbl(NoLists, False, False)
+                objResult.Tbl = New JSONRetTbl(dtCategories, False, False)
                 SendJSON_Dynamic(ResultCodes.Success, "", objResult, False, True)
 
             Case "InsUpdLeaveInfo"

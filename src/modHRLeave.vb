@@ -13,13 +13,13 @@ Module modHRLeave
     Friend Function GetFileUploadFolderPath(LookupCat As String, TranID As Integer) As String
         Dim strSql As String = "SELECT Description FROM tblHRLookup WHERE LookupCat=" & SQLQuotes(LookupCat, modData.DBType.DBStringN) & " AND LookupKey = 'FileDir';"
 
-        Dim sGUIDFile As String = ExecSQLScalar(strSql, 240, False, "")
+        Dim sFileFolder As String = ExecSQLScalar(strSql, 240, False, "")
         Dim TranIDFolder As String = Right("000000000" & TranID, 9)
         Dim Folder1 As String = Mid(TranIDFolder, 1, 3)
         Dim Folder2 As String = Mid(TranIDFolder, 4, 3)
         Dim Folder3 As String = Mid(TranIDFolder, 7, 3)
 
-        Return Path.Combine(sGUIDFile, Folder1, Folder2, Folder3)
+        Return Path.Combine(sFileFolder, Folder1, Folder2, Folder3)
     End Function
 
     Friend Function GetFileUploadTempFolderPath(LookupCat As String, Optional ByRef GUIDFolder As String = "") As String
