@@ -28,10 +28,6 @@ Public Class ClaimJSON
 		Dim Data As Object
 		Data = Reader.Read(sJSON)
 
-		Dim sMsg As String = String.Empty
-		Dim sCat As String = String.Empty
-		Dim iTranID As Integer = 0
-		Dim DT As DataTable = Nothing
 		Select Case context.Request.Params("Action")
 			Case Is = "SaveClaims"
 				SaveClaims(Data)
@@ -51,7 +47,6 @@ ErrorHandler:
 		On Error GoTo ErrorHandler
 
 		Dim sMsg As String = String.Empty
-		Dim sRecType As String = String.Empty
 		Dim sRecParentID As String = String.Empty
 		strSQL = "SELECT BPRMT.RecID FROM tblBPFinancialCenters BPFC INNER JOIN tblBPRecMainTemplates BPRMT ON BPFC.FinCenter = BPRMT.FinCenter WHERE " & HttpContext.Current.Session("RecipientString") & " AND BPRMT.RecType = 'C' ORDER BY Description;"
 		ExecSQLDR(strSQL, DT)

@@ -24,10 +24,6 @@ Public Class FileHandler
 		Dim Data As Object
 		Data = Reader.Read(sJSON)
 
-		Dim sMsg As String = String.Empty
-		Dim sCat As String = String.Empty
-		Dim iTranID As Integer = 0
-		Dim DT As DataTable = Nothing
 		Select Case context.Request.Params("Action")
 			Case Is = "FileUpload"
 				FileUpload(context)

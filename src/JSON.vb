@@ -20,9 +20,7 @@ Public Class HRJSON
     Sub ProcessRequest(ByVal context As System.Web.HttpContext) Implements System.Web.IHttpHandler.ProcessRequest
         On Error GoTo errorhandler
 
-        Dim intError As Integer
-        Dim strError, strErrDesc, sRawJSON As String
-        Dim dtTemp As DataTable
+        Dim sRawJSON As String
         Dim Data As Object
 
         'Check Session Expiry
@@ -37,8 +35,6 @@ Public Class HRJSON
             sRawJSON = context.Request.Form("data")
         End If
         Data = json.Read(sRawJSON)
-
-        strErrDesc = String.Empty : strError = String.Empty : intError = 0 : dtTemp = Nothing
 
         Select Case context.Request.Params("Action")
             Case "UpdateLookup"

@@ -35,10 +35,6 @@ Public Class LeaveJSON : Implements System.Web.IHttpHandler, IReadOnlySessionSta
 
         Data = Reader.Read(strData)
 
-        Dim strName As String = String.Empty
-        Dim strDescription As String = ""
-
-        Dim LVCatID As Integer = 0
         Dim dtCategories As DataTable = Nothing
 
         Select Case context.Request.Params("Action")
@@ -223,7 +219,6 @@ ErrorHandler:
     Private Sub InsUpdLeaveInfo(ByVal Data As Object)
         Dim strNewFileUploadFolder As String
         Dim ListOfFolders() As String
-        Dim strTargetFolder As String = String.Empty
         Dim strSourceFolder As String
         Dim ListOfFiles() As String
 

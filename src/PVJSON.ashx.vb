@@ -23,12 +23,6 @@ Public Class PVJSON
         Dim rawdata As String = If(context.Request.Form("data") Is Nothing, modJSON.GetPOSTParams_IECrossDomain_BugFix(context.Request)("data"), context.Request.Form("data"))
         Dim Data = reader.Read(rawdata)
 
-        Dim PMOption As Integer
-        Dim LookupKey As String = String.Empty
-        Dim historyItem As String = String.Empty
-        PMOption = 0
-        Dim DT1 As System.Data.DataTable = Nothing
-
         Select Case context.Request.Params("Action")
             Case "InsUpdPaymentVoucherInfo" : InsUpdPaymentVoucherInfo(Data)
 
@@ -73,7 +67,6 @@ ErrHandler:
     Private Sub InsUpdPaymentVoucherInfo(Data As Object)
         Dim PVID As Integer
         Dim hasAtt As String = String.Empty
-        Dim Attachment As String = String.Empty
         Dim objResult As Object = New System.Dynamic.ExpandoObject
 
         If modJSON.HasProperty(Data, "Attachment") Then
