@@ -48,7 +48,7 @@ ErrorHandler:
 	Private Sub FileUpload(ByVal context As System.Web.HttpContext)
 		On Error GoTo ErrorHandler
 		If context.Request.Files.Count > 0 Then
-			Dim sLookupUploadPath, sFullPath, sFolder As String
+			Dim sLookupUploadPath, sFolder As String
 			Dim sCat As String = NZStr(context.Request.Form.GetValues("LookupCat")(0), "")
 			sFolder = ""
 			sLookupUploadPath = GetFileUploadTempFolderPath(sCat, sFolder)
